@@ -19,21 +19,22 @@ Public Class MailKitTools
     Public Function SMTPSend (p_sDestination_Email As String, p_sSubject As String, p_sBody As String, ByVal p_sSource_EMail As String, ByVal p_sSource_Name As String, p_sSMTP_Host As String, p_sSMTP_AuthUser As String, p_sSMTP_AuthPwd As String, Optional p_sAttachFile As String = "", Optional p_bConfirmReq As Boolean = False, Optional p_sCC As String = "", Optional p_sBCC As String = "", Optional p_nSMTP_Port As Integer = 465) As Boolean
         Dim bodyPart As New TextPart(If(p_sBody.StartsWith("<"), MimeKit.Text.TextFormat.Html, MimeKit.Text.TextFormat.Plain)) With {.Text = p_sBody}
         Dim email As New MimeMessage()
-        email.To.Add(New MailboxAddress(p_sDestination_Email))
+        email.To.Add(New MailboxAddress("", p_sDestination_Email))
         If p_sSource_Name<>"" Then
             email.From.Add(New MailboxAddress(p_sSource_Name, p_sSource_EMail))
         Else
-            email.From.Add(New MailboxAddress(p_sSource_EMail))
+            email.From.Add(New MailboxAddress("", p_sSource_EMail))
         End If
         ' Add CC and BCC (Carbon Copy)
         If p_sCC <> "" Then
-            email.Cc.Add(New MailboxAddress(p_sCC))
+            email.Cc.Add(New MailboxAddress("", p_sCC))
         End If
         If p_sBCC <> ""
-            email.Bcc.Add(New MailboxAddress(p_sBCC))
+            email.Bcc.Add(New MailboxAddress("", p_sBCC))
         End If
 
         email.Subject = p_sSubject
+        If p_bConfirmReq Then email.Headers.Add(HeaderId.DispositionNotificationTo, email.From.ToString())
         
         ' Attach file if necessary
         If p_sAttachFile <> "" Then
@@ -95,7 +96,7 @@ Public Class MailKitTools
     Public Function IMAPSearchInbox(p_dtAfterDate As Date, p_sContainsFrom as string, p_sContainsText as String, p_sContainsAttach as string, p_sIMAP_Host As String, p_sIMAP_AuthUser As String, p_sIMAP_AuthPwd As String, Optional p_nIMAP_Port As Integer = 993) As COMMessages
         Dim client = DirectCast(IMAPOpen(p_sIMAP_Host, p_sIMAP_AuthUser, p_sIMAP_AuthPwd, p_nIMAP_Port), MailKit.Net.Imap.ImapClient)
         Try
-            Dim myQuery = SearchQuery.DeliveredAfter(p_dtAfterDate)
+            Dim myQuery As SearchQuery = SearchQuery.DeliveredAfter(p_dtAfterDate)
             If p_sContainsFrom <> ""
                 myQuery = myQuery.And (SearchQuery.FromContains(p_sContainsFrom))
             End If
@@ -127,13 +128,13 @@ Public Class MailKitTools
         Dim objMyFolder As MailKit.IMailFolder
         Try
             objMyFolder = personal.GetSubfolder(p_sFolderName)
-        Catch ex As MailKit.FolderNotFoundException
+        Catch ex As MailKit.FolderNotFoundException When p_blnCreateIfNotExist
             objMyFolder = personal.Create(p_sFolderName, True)
         End Try
         Return objMyFolder
     End Function
     Public Sub IMAPMoveMessageToFolder(p_objInbox As Object, p_objMessage As Object, p_objDestFolder As Object)
-        Dim uidMoves As MailKit.UniqueId() = p_objInbox.Search(SearchQuery.HeaderContains("Message-Id", p_objMessage.MessageId))
+        Dim uidMoves As IList(Of MailKit.UniqueId) = p_objInbox.Search(SearchQuery.HeaderContains("Message-Id", p_objMessage.MessageId))
         If uidMoves.Count > 0 
             p_objInbox.MoveTo(uidMoves, p_objDestFolder)
         End If
@@ -203,7 +204,7 @@ Public Class MailKitTools
         Dim cms = New SignedCms()
         cms.Decode (signedData)
 
-        If cms.Detached Then
+        If cms.Detached OrElse cms.ContentInfo.Content.Length = 0 Then
             Throw New InvalidOperationException ("Cannot extract enveloped content from a detached signature.")
         End If
 
