@@ -24,8 +24,9 @@ Module Program
             Console.WriteLine("Attachment: " & tools.GetAttachmentDocumentFileName(attachment))
         Next
 
-        Dim seller As Object = tools.FindAttachDocNodes(tools.GetAttachmentDocument(attachments(0)), "Cedente")(0)
-        Dim amount = tools.GetAttachDocNodeValue(tools.FindAttachDocNodes(tools.GetAttachmentDocument(attachments(0)), "Fattura")(0), "Importo")
+        Dim document As Object = tools.GetAttachmentDocument(attachments(0))
+        Dim seller As Object = tools.FindAttachDocNodes(document, "Cedente")(0)
+        Dim amount = tools.GetAttachDocNodeValue(tools.FindAttachDocNodes(document, "Fattura")(0), "Importo")
         Console.WriteLine("Importo: " & amount & ", Denominazione: " & tools.GetAttachDocNodeValue(seller, "Denominazione"))
         Dim savePath = Path.Combine(Path.GetTempPath(), "saved-" & number & ".xml")
         tools.SaveAttachmentDocument(attachments(0), savePath)
