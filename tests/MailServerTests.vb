@@ -10,8 +10,8 @@ Public Class MailServerTests
     ' Mail outlives a test in the shared Maildir: each test marks its own with a token.
     Private ReadOnly Token As String = "tok" & Guid.NewGuid().ToString("N")
 
-    Private Sub Send(subject As String, body As String, Optional from As String = Nothing, Optional attach As String = "", Optional confirm As Boolean = False, Optional cc As String = "", Optional bcc As String = "")
-        Tools.SMTPSend(Address, subject, body, If(from, Address), "", Host, User, Password, attach, confirm, cc, bcc, SmtpPort)
+    Private Sub Send(subject As String, body As String, Optional from As String = Nothing, Optional attach As String = "")
+        Tools.SMTPSend(Address, subject, body, If(from, Address), "", Host, User, Password, attach, False, "", "", SmtpPort)
     End Sub
 
     Private Function Search(Optional from As String = "", Optional text As String = Nothing, Optional attach As String = "") As COMMessages
