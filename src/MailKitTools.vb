@@ -43,7 +43,7 @@ Public Class MailKitTools
             Dim files = Split(p_sAttachFile, ";")
             For Each attachFile In files
                 Dim attachment As New MimePart()
-                attachment.Content = New MimeContent(File.OpenRead(attachFile), ContentEncoding.Default)
+                attachment.Content = New MimeContent(New MemoryStream(File.ReadAllBytes(attachFile)), ContentEncoding.Default)
                 attachment.ContentDisposition = New ContentDisposition(ContentDisposition.Attachment)
                 attachment.ContentTransferEncoding = ContentEncoding.Base64
                 attachment.FileName = Path.GetFileName(attachFile)
@@ -111,7 +111,7 @@ Public Class MailKitTools
     Public Function IMAPSearchInbox(p_objClient As Object, p_objQuery As Object, p_sContainsAttach as string) As COMMessages
         Dim myInbox = DirectCast(IMAPGetInbox(p_objClient), MailKit.IMailFolder)
         If p_sContainsAttach <> "" 
-            Dim results = (From uid In myInbox.Search(DirectCast(p_objQuery, SearchQuery)) Let msg = myInbox.GetMessage(uid) Where msg.Attachments?.FirstOrDefault(Function(att) DirectCast(att, MimePart).FileName.Contains(p_sContainsAttach)) IsNot Nothing Select msg).OrderBy(Function(msg) msg.Date).ToArray()
+            Dim results = (From uid In myInbox.Search(DirectCast(p_objQuery, SearchQuery)) Let msg = myInbox.GetMessage(uid) Where msg.Attachments?.OfType(Of MimePart)().FirstOrDefault(Function(att) If(att.FileName, "").Contains(p_sContainsAttach)) IsNot Nothing Select msg).OrderBy(Function(msg) msg.Date).ToArray()
             Return New COMMessages(results)
         Else
             Dim results = (From uid In myInbox.Search(DirectCast(p_objQuery, SearchQuery)) Let msg = myInbox.GetMessage(uid) Select msg).OrderBy(Function(msg) msg.Date).ToArray()
@@ -145,7 +145,7 @@ Public Class MailKitTools
         Dim objMessage As MimeMessage = DirectCast(p_objMessage, MimeMessage)
         If objMessage.Attachments IsNot Nothing AndAlso objMessage.Attachments.Count>0
             If p_sContainsAttach<>""
-                attachments.AddRange (objMessage.Attachments.OfType(Of MimePart)().Where (Function (att) att.FileName.Contains (p_sContainsAttach)))
+                attachments.AddRange (objMessage.Attachments.OfType(Of MimePart)().Where (Function (att) If(att.FileName, "").Contains (p_sContainsAttach)))
             Else
                 attachments.AddRange (objMessage.Attachments.OfType(Of MimePart)().ToArray())
             End If
@@ -164,19 +164,19 @@ Public Class MailKitTools
         If TypeOf objValue Is DateTimeOffset Then
             Return ctype(objValue,DateTimeOffset).DateTime
         else
-            Return objValue.ToString
+            Return If(objValue, "").ToString
         End If
     End Function
 
 
     Protected Function AttachmentContainsP7M (p_objAttachment As MimePart) As Boolean
-        Return p_objAttachment.ContentType.Name.IndexOf (".p7m", StringComparison.CurrentCultureIgnoreCase)<>-1
+        Return If(p_objAttachment.FileName, "").IndexOf (".p7m", StringComparison.CurrentCultureIgnoreCase)<>-1
     End Function
     Public Function GetAttachmentDocument(p_objAttachment As Object, Optional p_blnForcePKCSDecode As Boolean = False) As COMElement
         Dim objAttachDocument As XDocument = Nothing
         Dim aPart As MimePart = DirectCast(p_objAttachment, MimePart)
         With aPart
-            Dim objAttachContent = .Content.Open
+            Using objAttachContent = .Content.Open
             If p_blnForcePKCSDecode OrElse AttachmentContainsP7M (aPart)
                 'Is p7M-signed file
                 Dim ms As New MemoryStream
@@ -186,6 +186,7 @@ Public Class MailKitTools
                 'Is XML
                 objAttachDocument = Xdocument.Load (objAttachContent)
             End If
+            End Using
         End With
         Return New COMElement (objAttachDocument)
     End Function
@@ -236,6 +237,7 @@ Public Class MailKitTools
     Public Function GetAttachDocNodeName(p_objAttachDocNode as Object) As String
         Dim aContainer As XContainer
         aContainer = If(TypeOf p_objAttachDocNode Is COMElement, p_objAttachDocNode.Element, CType(p_objAttachDocNode, XContainer))
+        If TypeOf aContainer Is XDocument Then aContainer = DirectCast(aContainer, XDocument).Root
         Return aContainer.GetType.GetProperty("Name").GetValue (aContainer).LocalName
     End Function
 End Class

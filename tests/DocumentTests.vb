@@ -21,10 +21,10 @@ Public Class DocumentTests
         Dim inner As New MimeMessage()
         inner.Body = New Multipart("mixed") From {New TextPart("plain") With {.Text = "inner"}, Attachment("inner-invoice.xml", {1})}
         Dim message As New MimeMessage()
-        message.Body = New Multipart("mixed") From {New TextPart("plain") With {.Text = "outer"}, Attachment("outer-invoice.xml", {1}), Attachment("note.txt", {1}), New MessagePart() With {.Message = inner}}
+        message.Body = New Multipart("mixed") From {New TextPart("plain") With {.Text = "outer"}, Attachment("outer-invoice.xml", {1}), Attachment("note.txt", {1}), New MessagePart() With {.Message = inner}, New MimePart() With {.IsAttachment = True}}
 
         Assert.Equal({"outer-invoice.xml", "inner-invoice.xml"}, Tools.GetMessageAttachments(message, "invoice").Select(Function(a) a.FileName))
-        Assert.Equal(3, Tools.GetMessageAttachments(message).Count)
+        Assert.Equal(4, Tools.GetMessageAttachments(message).Count)
     End Sub
 
     <Fact>
@@ -32,6 +32,7 @@ Public Class DocumentTests
         Dim message As New MimeMessage() With {.Subject = "Subject text", .Date = New DateTimeOffset(2026, 5, 4, 10, 20, 30, TimeSpan.FromHours(2))}
         Assert.Equal(Of Object)(New Date(2026, 5, 4, 10, 20, 30), Tools.GetMessagePropertyValue(message, "Date"))
         Assert.Equal(Of Object)("Subject text", Tools.GetMessagePropertyValue(message, "Subject"))
+        Assert.Equal(Of Object)("", Tools.GetMessagePropertyValue(New MimeMessage(), "InReplyTo"))
     End Sub
 
     <Fact>
@@ -42,6 +43,8 @@ Public Class DocumentTests
         Assert.Equal(Invoice, Tools.GetAttachmentDocument(plain).Element.ToString(SaveOptions.DisableFormatting))
         Assert.Equal(Invoice, Tools.GetAttachmentDocument(signed).Element.ToString(SaveOptions.DisableFormatting))
         Assert.Equal(Invoice, Tools.GetAttachmentDocument(Attachment("invoice.bin", Sign(xml, False)), True).Element.ToString(SaveOptions.DisableFormatting))
+        Dim namedInDisposition As New MimePart() With {.ContentDisposition = New ContentDisposition(ContentDisposition.Attachment) With {.FileName = "invoice.xml.p7m"}, .Content = signed.Content}
+        Assert.Equal(Invoice, Tools.GetAttachmentDocument(namedInDisposition).Element.ToString(SaveOptions.DisableFormatting))
         Assert.Throws(Of InvalidOperationException)(Function() Tools.GetAttachmentDocument(Attachment("invoice.xml.p7m", Sign(xml, True))))
         Assert.Equal("invoice.xml.p7m", Tools.GetAttachmentDocumentFileName(signed))
 
@@ -58,6 +61,7 @@ Public Class DocumentTests
         Assert.Equal("10.00", Tools.GetAttachDocNodeValue(lines(0), "Prezzo"))
         Assert.Equal("", Tools.GetAttachDocNodeValue(lines(1), "Prezzo"))
         Assert.Equal("Linea", Tools.GetAttachDocNodeName(lines(1)))
+        Assert.Equal("Fattura", Tools.GetAttachDocNodeName(document))
 
         Dim root = Tools.FindAttachDocNodes(document, "").Single()
         Assert.Equal({"Linea", "Linea"}, Tools.FindAttachDocNodes(root, "").Select(Function(n) Tools.GetAttachDocNodeName(n)))

@@ -36,6 +36,7 @@ Public Class MailServerTests
         Assert.Equal("cc@localhost", message.Cc.Mailboxes.Single().Address)
         Assert.Empty(message.Bcc)
         Assert.Contains(Address, message.Headers(HeaderId.DispositionNotificationTo))
+        File.Open(files.Split(";"c)(0), FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
     End Sub
 
     <Fact>
@@ -66,6 +67,11 @@ Public Class MailServerTests
         Assert.True(all(0).Date < all(1).Date AndAlso all(1).Date < all(2).Date)
         Assert.Equal("One " & Token, Search(from:="other-" & Token).Single().Subject)
         Assert.Equal("Two " & Token, Search(text:="needle" & Token).Single().Subject)
+
+        Dim client = Tools.IMAPOpen(Host, User, Password, ImapPort)
+        Dim forward As New MimeMessage() With {.Subject = "Four " & Token, .Body = New Multipart("mixed") From {New TextPart("plain") With {.Text = "fwd"}, New MessagePart() With {.Message = New MimeMessage(), .IsAttachment = True}, New MimePart() With {.IsAttachment = True}}}
+        DirectCast(Tools.IMAPGetInbox(client), IMailFolder).Append(forward)
+        Tools.IMAPClose(client)
         Assert.Equal("Two " & Token, Search(attach:="inv-" & Token).Single().Subject)
     End Sub
 
