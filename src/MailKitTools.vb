@@ -147,13 +147,13 @@ Public Class MailKitTools
             If p_sContainsAttach<>""
                 attachments.AddRange (objMessage.Attachments.OfType(Of MimePart)().Where (Function (att) If(att.FileName, "").Contains (p_sContainsAttach)))
             Else
-                attachments.AddRange (objMessage.Attachments.OfType(Of MimePart)().ToArray())
+                attachments.AddRange (objMessage.Attachments.OfType(Of MimePart)())
             End If
         End If
         For Each body In objMessage.BodyParts.Where (Function (b) b.ContentType.MediaType.Equals ("message", StringComparison.CurrentCultureIgnoreCase))
-            Dim bAttachments = GetMessageAttachments (DirectCast(body, MimeKit.MessagePart).Message, p_sContainsAttach).Items
-            If bAttachments.Count>0 
-                attachments.AddRange(bAttachments)
+            Dim bodyAttachments = GetMessageAttachments (DirectCast(body, MimeKit.MessagePart).Message, p_sContainsAttach).Items
+            If bodyAttachments.Count>0 
+                attachments.AddRange(bodyAttachments)
             End If
         Next
         Return New COMAttachments(attachments.ToArray())
@@ -226,11 +226,11 @@ Public Class MailKitTools
         If fElement Is Nothing
             Return ""
         Else
-            Dim sValue = aContainer.Element(p_sElementName).Value
+            Dim sValue = fElement.Value
             If sValue is nothing
                 Return ""
             Else
-                Return aContainer.Element(p_sElementName).Value
+                Return sValue
             End If
         End If
     End Function
@@ -238,13 +238,12 @@ Public Class MailKitTools
         Dim aContainer As XContainer
         aContainer = If(TypeOf p_objAttachDocNode Is COMElement, p_objAttachDocNode.Element, CType(p_objAttachDocNode, XContainer))
         If TypeOf aContainer Is XDocument Then aContainer = DirectCast(aContainer, XDocument).Root
-        Return aContainer.GetType.GetProperty("Name").GetValue (aContainer).LocalName
+        Return DirectCast(aContainer, XElement).Name.LocalName
     End Function
 End Class
 Public Class COMElement
     Private m_Element As XContainer
     Sub New (ByVal element As XContainer)
-        MyBase.New
         m_Element = element
     End Sub
     Public ReadOnly Property Element () As XContainer
@@ -257,7 +256,6 @@ Public Class COMMessages
     Implements IEnumerable (Of MimeMessage)
     Private m_Array () As MimeMessage
     Sub New (ByVal p_Array () As MimeMessage)
-        MyBase.new
         m_Array = p_Array
     End Sub
     Default ReadOnly Property Item(ByVal index As Integer) As MimeMessage
