@@ -1,8 +1,6 @@
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Linq
-Imports System.Reflection
-Imports System.Runtime.InteropServices
 Imports MailKit
 Imports MailKit.Search
 Imports MimeKit

@@ -1,9 +1,6 @@
 Option Explicit On
 Option Strict On
 Imports Newtonsoft.Json
-Imports MimeKit
-
-Imports System.Xml.Serialization
 
 Namespace ElectronicEnvoice
 
