@@ -1,4 +1,4 @@
-' Jobs 6 to 10 on messages, attachments and payloads built in the tests.
+' Attachments, message properties, XML documents and the QR payload, on messages and data built in the tests.
 Public Class DocumentTests
     Private ReadOnly Tools As New MailKitTools()
     Private Const Invoice As String = "<Fattura><Linea><Prezzo>10.00</Prezzo></Linea><Linea><Descrizione>Servizio</Descrizione></Linea></Fattura>"

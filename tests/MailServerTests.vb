@@ -1,4 +1,4 @@
-' Jobs 1 to 5 against the stand-in servers that stubs/run-servers.sh starts and names in the environment.
+' Sending, searching and moving mail against the stand-in servers that stubs/run-servers.sh starts and names in the environment.
 Public Class MailServerTests
     Private ReadOnly Tools As New MailKitTools()
     Private ReadOnly Host As String = Environment.GetEnvironmentVariable("MAIL_HOST")
